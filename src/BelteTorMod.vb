@@ -2,7 +2,7 @@ Imports System.Data.OleDb
 Imports System.IO
 Public Class BelteTor
 End Class
-Module BelteTorMod
+Public Module BelteTorMod
     Public currdb As String
     Public DBc0 As New System.Data.OleDb.OleDbConnection
     Public DBc1 As New System.Data.OleDb.OleDbConnection
