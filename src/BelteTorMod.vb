@@ -190,7 +190,8 @@ Public Module BelteTorMod
         Dim mysent As String = mystr
 
         If InStr(mysent, "'") > 0 Then
-            mylen = mysent.Length + 1
+            ' The bound is read once, so it leaves room for every character to be doubled.
+            mylen = mysent.Length * 2
             For myi = 1 To mylen
                 If InStr(Mid(mysent, myi, 1), "'") > 0 Then
                     mysent = Mid(mysent, 1, myi) + "'" + Mid(mysent, myi + 1, mysent.Length - myi)

@@ -104,6 +104,8 @@ Public Class BelteTorTests
     <Fact>
     Public Sub TextRules()
         Assert.Equal("l''uno", due_apo("l'uno"))
+        Assert.Equal("a''b''c''", due_apo("a'b'c'"))
+        Assert.Equal("''''''", due_apo("'''"))
         Assert.Equal("abc", due_apo("abc"))
         Assert.Equal("1234.56", una_vir("1234,56"))
         Assert.Equal("1.5,6", una_vir("1,5,6"))
