@@ -79,8 +79,9 @@ Namespace Global.System.Data.OleDb
             Dim cmd As New SqliteCommand("CREATE TABLE " + table + " (" + String.Join(",", columns) + ")", Db)
             cmd.ExecuteNonQuery()
             cmd.CommandText = "INSERT INTO " + table + " VALUES (" + String.Join(",", marks) + ")"
+            Dim start As Integer = BitConverter.ToUInt16(data, 8), size As Integer = BitConverter.ToUInt16(data, 10)
             For record As Integer = 0 To BitConverter.ToInt32(data, 4) - 1
-                at = BitConverter.ToUInt16(data, 8) + record * BitConverter.ToUInt16(data, 10)
+                at = start + record * size
                 If data(at) = AscW("*"c) Then Continue For
                 at += 1
                 cmd.Parameters.Clear()
