@@ -15,7 +15,7 @@ Public Class BelteTorTests
         File.Delete(Db)
     End Sub
 
-    ' The rows of table t as Prep_Row gives them, the columns joined by "|".
+    ' The rows of a table (t unless named) as Prep_Row gives them, the columns joined by "|".
     Private Function Rows(ByVal conn As OleDbConnection, ByVal types() As Integer, Optional ByVal table As String = "t") As List(Of String)
         Dim reader As OleDbDataReader = Nothing
         Dim row(types.Length - 1) As String
