@@ -97,6 +97,7 @@ Public Module BelteTorMod
         Catch ex
             ' Any failure, including a wrong password or a missing file, is reported as True,
             ' meaning the database is in use.
+            mycon.Close()
             isopen = True
         End Try
 
@@ -111,11 +112,13 @@ Public Module BelteTorMod
         mycomm = New System.Data.OleDb.OleDbCommand(mysql, mycon)
         myread = mycomm.ExecuteReader
 
-        ' When there are no rows, myor is left unchanged and False is returned. mycon must already
-        ' be open.
+        ' When there are no rows, the reader is closed, myor is left unchanged and False is
+        ' returned. mycon must already be open.
         If myread.HasRows Then
             myor = myread
             myOK = True
+        Else
+            myread.Close()
         End If
         Return myOK
     End Function

@@ -141,5 +141,9 @@ Namespace Global.System.Data.OleDb
         Public Function GetValue(ByVal ordinal As Integer) As Object
             Return Reader.GetValue(ordinal)
         End Function
+
+        Public Sub Close()
+            Reader.Close()
+        End Sub
     End Class
 End Namespace
