@@ -236,14 +236,14 @@ Public Module BelteTorMod
         Dim myfind As Boolean = False
 
         ' Nome del file trovato.
-        Dim mydir As String
+        Dim myfile As String
         ' Elenco dei file .mdb presenti nella cartella del programma.
-        Dim dirs() As String = Directory.GetFiles(Application.StartupPath, "*.mdb")
+        Dim myfiles() As String = Directory.GetFiles(Application.StartupPath, "*.mdb")
         ' Si cerca un file il cui nome contenga la stringa specificata.
-        For Each mydir In dirs
+        For Each myfile In myfiles
             ' InStr matches anywhere in the full path, not only in the file name.
-            If InStr(mydir, filectrl) Then myfind = True
-        Next mydir
+            If InStr(myfile, filectrl) Then myfind = True
+        Next myfile
         CheckExistence = myfind
     End Function
 
